@@ -192,6 +192,11 @@ Partial Public Class importProfiles
         End Using
     End Sub
 
+    Private Function ToScreen(pt As Point3D, sc As Double, minX As Double, minY As Double, offX As Double, offY As Double) As PointF
+        ' Same mapping as the stock rectangle in DrawProfiles: Y is measured up from the bottom.
+        Return New PointF(CSng(offX + (pt.X - minX) * sc), CSng(picProfiles.Height - (offY + (pt.Y - minY) * sc)))
+    End Function
+
     Private Sub DrawOneProfile(g As Graphics, pts As List(Of Point3D), c As Color, sc As Double)
         If pts.Count < 2 Then Return
         ' Unlike DrawProfiles, this does not subtract the minimum. It places model (0, 0) a

@@ -248,6 +248,10 @@ Partial Public Class importProfiles
         AddHandler Open.Click, AddressOf OpenProject
         AddHandler SAVE.Click, AddressOf SaveProject
     End Sub
+    Private Sub FocusVisu3dPicture(sender As Object, e As EventArgs)
+        ' The wheel zoom only reaches the control that has the focus.
+        picVisu3d.Focus()
+    End Sub
     Private Sub picVisu3d_MouseWheel(sender As Object, e As MouseEventArgs) Handles picVisu3d.MouseWheel
         ' Each wheel notch zooms by 10%. Only the sign of Delta counts, not its size.
         If e.Delta > 0 Then zoom3D *= 1.1 Else zoom3D /= 1.1
