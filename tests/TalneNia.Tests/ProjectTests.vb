@@ -1,0 +1,43 @@
+Public Class ProjectTests
+    <Fact>
+    Public Sub SavedProjectOpensWithItsSettingsAndProfiles()
+        Dim project As String
+        Using ui As New Driver()
+            ui.Click("btnImportRoot", ui.WriteSection(200, 0))
+            ui.Click("btnImportTip", ui.WriteSection(150, 0))
+            ui.Find(Of TextBox)("txtBackSweep").Text = "35"
+            project = ui.NewFile(".whw")
+            ui.Click("SAVE", project)
+        End Using
+        Using ui As New Driver()
+            ui.Click("Open", project)
+            Assert.Equal("35", ui.Text("txtBackSweep"))
+            Assert.Equal(200, Double.Parse(ui.Text("txtRootChord")), 2)
+            Assert.Equal(150, Double.Parse(ui.Text("txtTipChord")), 2)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub FlipXMeasuresTheSweepFromTheOtherEdge()
+        Using ui As New Driver()
+            ui.Click("btnImportRoot", ui.WriteSection(200, 0))
+            ui.Click("btnImportTip", ui.WriteSection(150, 0))
+            ui.Check("Left", True)
+            ui.Click("btnFlipX")
+            Assert.Equal("30", ui.Text("txtBackSweep"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub MarginsWidenTheStock()
+        Using ui As New Driver()
+            ui.Click("btnImportRoot", ui.WriteSection(200, 0))
+            Dim height = Double.Parse(ui.Text("txtStockHeight"), Globalization.CultureInfo.InvariantCulture)
+            Dim width = Double.Parse(ui.Text("txtStockWidth"), Globalization.CultureInfo.InvariantCulture)
+            ui.Find(Of TextBox)("txtBottomMargin").Text = "15"
+            ui.Find(Of TextBox)("txtStockRLMargin").Text = "25"
+            Assert.Equal(height + 10, Double.Parse(ui.Text("txtStockHeight"), Globalization.CultureInfo.InvariantCulture), 2)
+            Assert.Equal(width + 10, Double.Parse(ui.Text("txtStockWidth"), Globalization.CultureInfo.InvariantCulture), 2)
+        End Using
+    End Sub
+End Class
