@@ -293,8 +293,8 @@ Partial Public Class importProfiles
     Private Sub DrawOneList(g As Graphics, pts As List(Of Point3D), c As Color, sc As Double, minX As Double, minY As Double, offX As Double, offY As Double)
         ' DrawLines needs at least two points.
         If pts.Count < 2 Then Return
-        ' Y is measured up from the bottom, as for the stock rectangle, because screen Y grows downward.
-        Dim arr = pts.Select(Function(p) New PointF(CSng(offX + (p.X - minX) * sc), CSng(picProfiles.Height - (offY + (p.Y - minY) * sc)))).ToArray()
+        ' Mapped like the stock rectangle and the cutouts, Y measured up from the bottom.
+        Dim arr = pts.Select(Function(p) ToScreen(p, sc, minX, minY, offX, offY)).ToArray()
         Using pen As New Pen(c, 1.5)
             g.DrawLines(pen, arr)
         End Using
