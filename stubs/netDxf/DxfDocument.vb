@@ -1,7 +1,6 @@
 ' Stand-in for the netDxf library, which no registry here serves: an ASCII DXF document that
 ' saves and loads the LWPOLYLINE, SPLINE and POINT entities of its ENTITIES section.
 Imports System.Globalization
-Imports System.IO
 Imports netDxf.Entities
 
 Namespace netDxf
