@@ -48,14 +48,14 @@ Namespace netDxf
             pair(0, "ENDSEC")
             pair(0, "SECTION") : pair(2, "ENTITIES")
             For Each poly In Entities.Polylines2D
-                pair(0, "LWPOLYLINE") : pair(8, poly.Layer.Name)
+                pair(0, "LWPOLYLINE") : pair(100, "AcDbEntity") : pair(8, poly.Layer.Name) : pair(100, "AcDbPolyline")
                 pair(90, poly.Vertexes.Count) : pair(70, If(poly.IsClosed, 1, 0))
                 For Each v In poly.Vertexes
                     pair(10, v.Position.X) : pair(20, v.Position.Y)
                 Next
             Next
             For Each spl In Entities.Splines
-                pair(0, "SPLINE") : pair(8, spl.Layer.Name)
+                pair(0, "SPLINE") : pair(100, "AcDbEntity") : pair(8, spl.Layer.Name) : pair(100, "AcDbSpline")
                 pair(70, 8) : pair(71, spl.Degree)
                 pair(72, spl.Knots.Count) : pair(73, spl.ControlPoints.Count)
                 For Each k In spl.Knots
