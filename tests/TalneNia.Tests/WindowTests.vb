@@ -22,6 +22,36 @@ Public Class WindowTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub WheelShrinksThe3dViewAndDragMovesIt()
+        Using ui As New Driver()
+            ui.Click("btnImportRoot", ui.WriteSection(200, 0))
+            ui.Click("btnImportTip", ui.WriteSection(150, 0))
+            Dim view = ui.Find(Of PictureBox)("picVisu3d")
+            Dim send = Sub(name As String, button As MouseButtons, x As Integer, y As Integer, delta As Integer) _
+                GetType(Control).GetMethod(name, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(view, {New MouseEventArgs(button, 0, x, y, delta)})
+            Dim start = Drawn(view)
+            send("OnMouseWheel", MouseButtons.None, 0, 0, -120)
+            Dim zoomed = Drawn(view)
+            Assert.True(zoomed.Width < start.Width, $"{zoomed.Width} columns drawn after the wheel, {start.Width} before")
+            send("OnMouseDown", MouseButtons.Left, 100, 100, 0)
+            send("OnMouseMove", MouseButtons.Left, 130, 120, 0)
+            send("OnMouseUp", MouseButtons.Left, 130, 120, 0)
+            Dim dragged = Drawn(view)
+            Assert.Equal(zoomed.Left + 30, dragged.Left)
+            Assert.Equal(zoomed.Bottom + 20, dragged.Bottom)
+        End Using
+    End Sub
+
+    ''' <summary>The bounds of what the 3D view drew on its dark background.</summary>
+    Private Shared Function Drawn(view As PictureBox) As Rectangle
+        Dim image = CType(view.Image, Bitmap)
+        Dim background = image.GetPixel(0, image.Height - 1)
+        Dim columns = Enumerable.Range(0, image.Width).Where(Function(x) Enumerable.Range(0, image.Height).Any(Function(y) image.GetPixel(x, y) <> background)).ToList()
+        Dim rows = Enumerable.Range(0, image.Height).Where(Function(y) columns.Any(Function(x) image.GetPixel(x, y) <> background)).ToList()
+        Return Rectangle.FromLTRB(columns.Min(), rows.Min(), columns.Max() + 1, rows.Max() + 1)
+    End Function
+
     Private Shared Function Rows(image As Bitmap, match As Func(Of Color, Boolean)) As List(Of Integer)
         Return Enumerable.Range(0, image.Height).Where(Function(y) Enumerable.Range(0, image.Width).Any(Function(x) match(image.GetPixel(x, y)))).ToList()
     End Function
