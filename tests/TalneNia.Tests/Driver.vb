@@ -18,6 +18,14 @@ Friend NotInheritable Class Driver
         Application.DoEvents()
     End Sub
 
+    ''' <summary>A window with a 200 mm root and a 150 mm tip imported, each with that many markers.</summary>
+    Public Shared Function Loaded(markers As Integer) As Driver
+        Dim ui As New Driver()
+        ui.Click("btnImportRoot", ui.WriteSection(200, markers))
+        ui.Click("btnImportTip", ui.WriteSection(150, markers))
+        Return ui
+    End Function
+
     Public Function Find(Of T As Control)(name As String) As T
         Return CType(Window.Controls.Find(name, True).Single(), T)
     End Function

@@ -1,14 +1,7 @@
 Public Class ExportTests
-    Private Shared Function Loaded(markers As Integer) As Driver
-        Dim ui As New Driver()
-        ui.Click("btnImportRoot", ui.WriteSection(200, markers))
-        ui.Click("btnImportTip", ui.WriteSection(150, markers))
-        Return ui
-    End Function
-
     <Fact>
     Public Sub ExportWritesGcodeForBothSkins()
-        Using ui = Loaded(2)
+        Using ui = Driver.Loaded(2)
             Dim nc = ui.NewFile(".nc")
             ui.Click("btnExportGcode", nc)
             Dim lines = File.ReadAllLines(nc)
@@ -20,7 +13,7 @@ Public Class ExportTests
 
     <Fact>
     Public Sub ExportWithCutoutsEntersBothCutouts()
-        Using ui = Loaded(0)
+        Using ui = Driver.Loaded(0)
             Dim skins = ui.NewFile(".nc")
             ui.Click("btnExportGcode", skins)
             ui.Check("cutout", True)
@@ -34,7 +27,7 @@ Public Class ExportTests
 
     <Fact>
     Public Sub AllThreePathsWithMarkersAreRefused()
-        Using ui = Loaded(2)
+        Using ui = Driver.Loaded(2)
             ui.Check("cutout", True)
             Dim nc = ui.NewFile(".nc")
             ui.Click("btnExportGcode", nc)
@@ -45,7 +38,7 @@ Public Class ExportTests
 
     <Fact>
     Public Sub PlayReplaysTheExportedPath()
-        Using ui = Loaded(0)
+        Using ui = Driver.Loaded(0)
             ui.Click("btnExportGcode", ui.NewFile(".nc"))
             ui.Click("btnPlay")
             Dim until = DateTime.Now.AddSeconds(1)

@@ -2,9 +2,7 @@ Public Class ProjectTests
     <Fact>
     Public Sub SavedProjectOpensWithItsSettingsAndProfiles()
         Dim project As String
-        Using ui As New Driver()
-            ui.Click("btnImportRoot", ui.WriteSection(200, 0))
-            ui.Click("btnImportTip", ui.WriteSection(150, 0))
+        Using ui = Driver.Loaded(0)
             ui.Find(Of TextBox)("txtBackSweep").Text = "35"
             project = ui.NewFile(".whw")
             ui.Click("SAVE", project)
@@ -19,9 +17,7 @@ Public Class ProjectTests
 
     <Fact>
     Public Sub FlipXMeasuresTheSweepFromTheOtherEdge()
-        Using ui As New Driver()
-            ui.Click("btnImportRoot", ui.WriteSection(200, 0))
-            ui.Click("btnImportTip", ui.WriteSection(150, 0))
+        Using ui = Driver.Loaded(0)
             ui.Check("Left", True)
             ui.Click("btnFlipX")
             Assert.Equal("30", ui.Text("txtBackSweep"))

@@ -10,9 +10,7 @@ Public Class WindowTests
 
     <Fact>
     Public Sub BothProfilesAreDrawnInsideTheStockRectangle()
-        Using ui As New Driver()
-            ui.Click("btnImportRoot", ui.WriteSection(200, 0))
-            ui.Click("btnImportTip", ui.WriteSection(150, 0))
+        Using ui = Driver.Loaded(0)
             Dim image = CType(ui.Find(Of PictureBox)("picProfiles").Image, Bitmap)
             ' The stock box is a faint grey fill on black; the root is red and the tip cyan.
             Dim stock = Rows(image, Function(c) c.R = c.G AndAlso c.G = c.B AndAlso c.R > 10 AndAlso c.R < 40)
@@ -24,9 +22,7 @@ Public Class WindowTests
 
     <Fact>
     Public Sub WheelShrinksThe3dViewAndDragMovesIt()
-        Using ui As New Driver()
-            ui.Click("btnImportRoot", ui.WriteSection(200, 0))
-            ui.Click("btnImportTip", ui.WriteSection(150, 0))
+        Using ui = Driver.Loaded(0)
             Dim view = ui.Find(Of PictureBox)("picVisu3d")
             Dim send = Sub(name As String, button As MouseButtons, x As Integer, y As Integer, delta As Integer) _
                 GetType(Control).GetMethod(name, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(view, {New MouseEventArgs(button, 0, x, y, delta)})
