@@ -44,8 +44,8 @@ Public Class WindowTests
         Dim image = CType(view.Image, Bitmap)
         Dim background = image.GetPixel(0, image.Height - 1)
         Dim columns = Enumerable.Range(0, image.Width).Where(Function(x) Enumerable.Range(0, image.Height).Any(Function(y) image.GetPixel(x, y) <> background)).ToList()
-        Dim rows = Enumerable.Range(0, image.Height).Where(Function(y) columns.Any(Function(x) image.GetPixel(x, y) <> background)).ToList()
-        Return Rectangle.FromLTRB(columns.Min(), rows.Min(), columns.Max() + 1, rows.Max() + 1)
+        Dim drawnRows = Rows(image, Function(c) c <> background)
+        Return Rectangle.FromLTRB(columns.Min(), drawnRows.Min(), columns.Max() + 1, drawnRows.Max() + 1)
     End Function
 
     Private Shared Function Rows(image As Bitmap, match As Func(Of Color, Boolean)) As List(Of Integer)
