@@ -79,8 +79,8 @@ Partial Public Class importProfiles
             Dim maxY As Double = r(0).Y
             ' The root point with the highest Y is the entry point, and the first one wins on
             ' ties. The same index is then used on the tip, so root and tip points must correspond
-            ' index by index.
-            For i As Integer = 1 To r.Count - 1
+            ' index by index; only the points that both loops hold are searched.
+            For i As Integer = 1 To Math.Min(r.Count, t.Count) - 1
                 If r(i).Y > maxY Then
                     maxY = r(i).Y
                     startIdx = i

@@ -288,11 +288,11 @@ Partial Public Class importProfiles
         Dim insertIdxList_Root As List(Of Integer) = GetInsertionIndices(skinR, cutsR)
         Dim insertIdxList_Tip As List(Of Integer) = GetInsertionIndices(skinT, cutsT)
 
-        For k As Integer = 0 To insertIdxList_Root.Count - 1
+        For k As Integer = 0 To Math.Min(insertIdxList_Root.Count, insertIdxList_Tip.Count) - 1
 
             Dim targetIndexRoot As Integer = insertIdxList_Root(k)
-            ' Root and tip entries are paired by position, so both cutout lists must give the same
-            ' number of indices.
+            ' Root and tip entries are paired by position; a root cutout with no partner on the
+            ' tip is left out.
             Dim targetIndexTip As Integer = insertIdxList_Tip(k)
 
             ' --- 1. Départ vers la découpe (Peau) ---
@@ -319,11 +319,13 @@ Partial Public Class importProfiles
             Dim tpath = ReorderListFromIndex(cutsT(k), entryPointIdxInCut)
 
             ' Subdivision de la découpe avec interpolation proportionnelle
-            For i As Integer = 0 To rpath.Count - 1
+            ' Only the points that both cutouts hold are paired.
+            Dim pairCount As Integer = Math.Min(rpath.Count, tpath.Count)
+            For i As Integer = 0 To pairCount - 1
                 ' Mod wraps the last point back to the first so the loop closes. If the cutout
                 ' already ends on its first point, this last segment has zero length and adds one
                 ' point.
-                Dim nextI = (i + 1) Mod rpath.Count
+                Dim nextI = (i + 1) Mod pairCount
                 Dim segLenR = GetDist(rpath(i), rpath(nextI))
                 Dim segLenT = GetDist(tpath(i), tpath(nextI))
                 Dim segSteps = CInt(Math.Max(1, Math.Ceiling(Math.Max(segLenR, segLenT) / segmentResolution)))
@@ -498,7 +500,7 @@ Partial Public Class importProfiles
         Dim reorderedIntradosCutouts_Int As New List(Of List(Of Point3D))
         Dim reorderedExtradosCutouts_Int As New List(Of List(Of Point3D))
         
-        For i As Integer = 0 To sortedIntradosCutouts.Count - 1
+        For i As Integer = 0 To Math.Min(sortedIntradosCutouts.Count, sortedExtradosCutouts.Count) - 1
             reorderedIntradosCutouts_Int.Add(ReorderCutoutForVerticalEntry(sortedIntradosCutouts(i), cutoutsToAttachOnIntrados))
             reorderedExtradosCutouts_Int.Add(ReorderCutoutForVerticalEntry(sortedExtradosCutouts(i), cutoutsToAttachOnIntrados))
         Next
@@ -525,7 +527,7 @@ Partial Public Class importProfiles
         Dim reorderedIntradosCutouts_Ext As New List(Of List(Of Point3D))
         Dim reorderedExtradosCutouts_Ext As New List(Of List(Of Point3D))
 
-        For i As Integer = 0 To sortedIntradosCutoutsBack.Count - 1
+        For i As Integer = 0 To Math.Min(sortedIntradosCutoutsBack.Count, sortedExtradosCutoutsBack.Count) - 1
             reorderedIntradosCutouts_Ext.Add(ReorderCutoutForVerticalEntry(sortedIntradosCutoutsBack(i), cutoutsToAttachOnExtrados))
             reorderedExtradosCutouts_Ext.Add(ReorderCutoutForVerticalEntry(sortedExtradosCutoutsBack(i), cutoutsToAttachOnExtrados))
         Next

@@ -69,10 +69,12 @@ Friend NotInheritable Class Driver
 
     ''' <summary>
     ''' Writes a wing section DXF: a closed lens-shaped profile of the given chord, its leading
-    ''' edge at the origin, a rectangle through the top skin, one through the bottom skin and,
-    ''' when asked, that many POINTs on layer "3" (the first above the chord, the others below).
+    ''' edge at the origin, a cutout through the top skin with that many corners (three of a
+    ''' rectangle's, all four, or five with the last the highest), a rectangle through the bottom
+    ''' skin and, when asked, that many POINTs on layer "3" (the first above the chord, the others
+    ''' below).
     ''' </summary>
-    Public Function WriteSection(chord As Double, markers As Integer) As String
+    Public Function WriteSection(chord As Double, markers As Integer, Optional topCorners As Integer = 4) As String
         Dim c = chord
         Dim sb As New System.Text.StringBuilder("0" & vbLf & "SECTION" & vbLf & "2" & vbLf & "ENTITIES" & vbLf)
         Dim pair = Sub(code As Integer, value As Double) sb.Append(code).Append(vbLf).Append(value.ToString(Globalization.CultureInfo.InvariantCulture)).Append(vbLf)
@@ -89,7 +91,9 @@ Friend NotInheritable Class Driver
             profile.Add(New PointF(CSng(If(i < 20, x, c - x)), CSng(If(i < 20, -1, 1) * 0.06 * c * Math.Sin(Math.PI * x / c))))
         Next
         poly(profile)
-        poly(Rectangle(0.3 * c, 0.03 * c, 0.34 * c, 0.1 * c))
+        Dim top = Rectangle(0.3 * c, 0.03 * c, 0.34 * c, 0.1 * c)
+        If topCorners = 5 Then top(3) = New PointF(CSng(0.32 * c), CSng(0.1 * c)) : top.Add(New PointF(CSng(0.3 * c), CSng(0.12 * c)))
+        If topCorners > 0 Then poly(top.Take(topCorners).ToList())
         poly(Rectangle(0.6 * c, -0.1 * c, 0.64 * c, -0.02 * c))
         For m = 1 To markers
             sb.Append("0" & vbLf & "POINT" & vbLf & "8" & vbLf & "3" & vbLf)

@@ -26,6 +26,24 @@ Public Class ExportTests
     End Sub
 
     <Fact>
+    Public Sub CutoutsThatDifferBetweenRootAndTipStillExport()
+        ' The root's top cutout has five corners, its highest last; the tip's has three, then none.
+        For Each tipCorners In {3, 0}
+            Using ui As New Driver()
+                ui.Click("btnImportRoot", ui.WriteSection(200, 0, 5))
+                ui.Click("btnImportTip", ui.WriteSection(150, 0, tipCorners))
+                ui.Check("cutout", True)
+                Dim full = ui.NewFile(".nc")
+                ui.Click("btnExportGcode", full)
+                ui.Check("top skin", False) : ui.Check("bottom skin", False)
+                Dim cutoutsOnly = ui.NewFile(".nc")
+                ui.Click("btnExportGcode", cutoutsOnly)
+                Assert.True(File.Exists(full) AndAlso File.Exists(cutoutsOnly))
+            End Using
+        Next
+    End Sub
+
+    <Fact>
     Public Sub AllThreePathsWithMarkersAreRefused()
         Using ui = Driver.Loaded(2)
             ui.Check("cutout", True)
