@@ -78,8 +78,8 @@ Partial Public Class importProfiles
                 Dim lines As String() = File.ReadAllLines(ofd.FileName)
                 Dim currentSection As String = ""
 
-                ' Only the original lists are cleared here. rootPoints and tipPoints are replaced
-                ' only when their own section appears in the file.
+                ' Every list is cleared here, with the markers of the sections imported before:
+                ' a section missing from the file leaves its list empty.
                 ClearCurrentData()
 
                 For Each line In lines
@@ -214,7 +214,11 @@ Partial Public Class importProfiles
 
     Private Sub ClearCurrentData()
 
-
+        ' A project holds no DXF markers, so those of the sections imported before are dropped.
+        rootDxfData = New WingDxfData()
+        tipDxfData = New WingDxfData()
+        rootPoints.Clear()
+        tipPoints.Clear()
         rootPointsOriginal.Clear()
         tipPointsOriginal.Clear()
 

@@ -16,6 +16,28 @@ Public Class ProjectTests
     End Sub
 
     <Fact>
+    Public Sub OpeningAProjectForgetsTheMarkersImportedBefore()
+        Dim project As String
+        Dim cuts As New List(Of List(Of Double))
+        Using ui As New Driver()
+            ui.Click("btnImportRoot", ui.WriteSection(300, 0))
+            ui.Click("btnImportTip", ui.WriteSection(100, 0))
+            project = ui.NewFile(".whw")
+            ui.Click("SAVE", project)
+        End Using
+        ' Opened in a new window, then in one that holds other sections with markers.
+        For Each ui In {New Driver(), Driver.Loaded(2)}
+            Using ui
+                ui.Click("Open", project)
+                Dim nc = ui.NewFile(".nc")
+                ui.Click("btnExportGcode", nc)
+                cuts.Add(Driver.Axis(nc, "X"))
+            End Using
+        Next
+        Assert.Equal(cuts(0), cuts(1))
+    End Sub
+
+    <Fact>
     Public Sub FlipXMeasuresTheSweepFromTheOtherEdge()
         Using ui = Driver.Loaded(0)
             ui.Check("Left", True)
