@@ -260,9 +260,9 @@ Partial Public Class importProfiles
             isFlippedX = Not isFlippedX
 
             ' Mirroring in X swaps the leading and trailing edges, so the sweep is measured from
-            ' the other edge. For example, root 300, tip 200 and back sweep 40 give 60. CDbl
-            ' throws if any of these boxes is not numeric.
-            Dim newBsw = CDbl(txtRootChord.Text) - CDbl(txtTipChord.Text) - CDbl(txtBackSweep.Text)
+            ' the other edge. For example, root 300, tip 200 and back sweep 40 give 60. A box
+            ' that is empty or not numeric counts as 0, as in ComputeGeometry.
+            Dim newBsw = GetSafeDouble(txtRootChord.Text) - GetSafeDouble(txtTipChord.Text) - GetSafeDouble(txtBackSweep.Text)
             txtBackSweep.Text = CStr(newBsw)
         End If
 

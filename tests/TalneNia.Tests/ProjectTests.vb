@@ -43,6 +43,9 @@ Public Class ProjectTests
             ui.Check("Left", True)
             ui.Click("btnFlipX")
             Assert.Equal("30", ui.Text("txtBackSweep"))
+            ui.Find(Of TextBox)("txtBackSweep").Text = ""
+            ui.Click("btnFlipX")
+            Assert.Equal("50", ui.Text("txtBackSweep"))
         End Using
     End Sub
 
