@@ -463,12 +463,14 @@ Partial Public Class importProfiles
         ' case and -1 otherwise, which moves vertices away from the interior for either winding.
         Dim isCCW As Boolean = (totalArea < 0)
 
+        ' Unlike ApplyKerfToCutout, a repeated closing point is not removed here; it is stepped
+        ' over when the neighbours are taken, so the first point and its repeat get the same shift.
+        Dim last As Integer = pts.Count - 1
+        If Math.Sqrt((pts(0).X - pts(last).X) ^ 2 + (pts(0).Y - pts(last).Y) ^ 2) < 0.001 Then last -= 1
         For i As Integer = 0 To pts.Count - 1
-            ' Unlike ApplyKerfToCutout, a repeated closing point is not removed here. That
-            ' duplicate gives a zero-length edge, so the last point is copied unchanged.
-            Dim pPrev = pts(If(i = 0, pts.Count - 1, i - 1))
+            Dim pPrev = pts(If(i = 0, last, i - 1))
             Dim p = pts(i)
-            Dim pNext = pts((i + 1) Mod pts.Count)
+            Dim pNext = pts(If(i >= last, i - last, i + 1))
 
             ' Vecteurs
             Dim d1X = p.X - pPrev.X, d1Y = p.Y - pPrev.Y

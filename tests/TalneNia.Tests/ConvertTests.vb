@@ -22,6 +22,12 @@ Public Class ConvertTests
             Assert.Empty(ui.Captions)
             ui.Click("btnImportRoot", dxf)
             Assert.Equal(100, Double.Parse(ui.Text("txtRootChord")), 0)
+            ' The left kerf moves the trailing edge, where the contour starts, out as it does every corner.
+            Dim project = ui.NewFile(".whw")
+            ui.Click("SAVE", project)
+            Dim lines = File.ReadAllLines(project)
+            Dim start = lines(Array.IndexOf(lines, "[DATA_ROOT_SYNC]") + 1).Split(","c)(0)
+            Assert.True(Double.Parse(start, Globalization.CultureInfo.InvariantCulture) > Double.Parse(ui.Text("txtRootChord")) + 0.2, start)
         End Using
     End Sub
 
