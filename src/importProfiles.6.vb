@@ -118,6 +118,9 @@ Partial Public Class importProfiles
         Dim dihedral As Double = GetSafeDouble(txtDihedral.Text)
 
         If targetFeedrate <= 0 Then targetFeedrate = 300
+        If wingLength <= 0 Then
+            MessageBox.Show("Please enter the wing length.") : Exit Sub
+        End If
         ' The wire must be longer than the wing for the overhang to be positive. A shorter wire is
         ' forced to 5 mm overhang each side.
         If wireLength < wingLength Then wireLength = wingLength + 10

@@ -8,6 +8,11 @@ Public Class ExportTests
             Assert.Contains("M3 S370", lines)
             Assert.Equal("M30", lines(lines.Length - 2))
             Assert.True(Driver.Axis(nc, "X").Count > 100)
+            ' With no wing length the wire cannot be carried out to the motors.
+            ui.Find(Of TextBox)("txtWingLength").Text = ""
+            Dim none = ui.NewFile(".nc")
+            ui.Click("btnExportGcode", none)
+            Assert.False(File.Exists(none))
         End Using
     End Sub
 
