@@ -171,6 +171,7 @@ Partial Public Class importProfiles
             End If
 
         End Using
+        picProfiles.Image?.Dispose()
         picProfiles.Image = bmp
     End Sub
 

@@ -196,7 +196,7 @@ Partial Public Class importProfiles
                         If hasGcode Then
                             Dim pG = gcodePathG.Select(Function(p) projectedPoint(p, yrootG)).ToArray()
                             Dim pD = gcodePathD.Select(Function(p) projectedPoint(p, yrootD)).ToArray()
-                            If pG.Length > 1 Then g.DrawLines(penGcodeD, pG)
+                            If pG.Length > 1 Then g.DrawLines(penGcodeG, pG)
                             If pD.Length > 1 Then g.DrawLines(penGcodeD, pD)
                         End If
 

@@ -488,9 +488,9 @@ Partial Public Class importProfiles
     Private Sub StopSimulation()
         simTimer.Stop()
         If gcodePathG IsNot Nothing Then
-            TrackBar1.Value = gcodePathG.Count - 1
+            TrackBar1.Value = Math.Min(gcodePathG.Count - 1, TrackBar1.Maximum)
             Draw3DView()
-            TrackBar1.Value = 1
+            TrackBar1.Value = 0
         End If
     End Sub
 

@@ -233,9 +233,8 @@ Partial Public Class importProfiles
             End If
 
         Catch
-            ' Every exception, including failures to read or save the file, ends as False. The
-            ' caller then shows the empty or malformed file warning.
-            Return False
+            ' A file that cannot be read or saved goes on to the caller, which shows its cause.
+            Throw
         End Try
     End Function
 
@@ -280,7 +279,7 @@ Partial Public Class importProfiles
             End If
 
         Catch
-            Return False
+            Throw
         End Try
     End Function
 End Class
