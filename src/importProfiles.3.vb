@@ -467,7 +467,7 @@ Partial Public Class importProfiles
         ' Unlike ApplyKerfToCutout, a repeated closing point is not removed here; it is stepped
         ' over when the neighbours are taken, so the first point and its repeat get the same shift.
         Dim last As Integer = pts.Count - 1
-        If Math.Sqrt((pts(0).X - pts(last).X) ^ 2 + (pts(0).Y - pts(last).Y) ^ 2) < 0.001 Then last -= 1
+        If GetDist(pts(0), pts(last)) < 0.001 Then last -= 1
         For i As Integer = 0 To pts.Count - 1
             Dim pPrev = pts(If(i = 0, last, i - 1))
             Dim p = pts(i)
