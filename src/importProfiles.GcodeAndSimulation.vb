@@ -107,7 +107,7 @@ Partial Public Class importProfiles
         Dim wireLength As Double = GetSafeDouble(txtWireLength.Text)
         Dim wingLength As Double = GetSafeDouble(txtWingLength.Text)
         Dim targetFeedrate As Double = GetSafeDouble(txtFeedRate.Text)
-        Dim temp As Double = GetSafeDouble(txtTemperature.Text)
+        Dim temperature As Double = GetSafeDouble(txtTemperature.Text)
         Dim stockWidth As Double = GetSafeDouble(txtStockWidth.Text)
         Dim stockHeight As Double = GetSafeDouble(txtStockHeight.Text)
         Dim stockRLMargin As Double = GetSafeDouble(txtStockRLMargin.Text)
@@ -218,7 +218,7 @@ Partial Public Class importProfiles
         sb.AppendLine(String.Format(System.Globalization.CultureInfo.InvariantCulture, "(Stock position from R/L motors: {0} mm)", (wireLength - wingLength) / 2))
         sb.AppendLine(String.Format(System.Globalization.CultureInfo.InvariantCulture, "(Margins in stock: right/left={0} mm, bottom={1} mm)", stockRLMargin, bottomMargin))
         sb.AppendLine("(---------------------------)")
-        sb.AppendLine(String.Format(System.Globalization.CultureInfo.InvariantCulture, "(Temperature: {0})", temp))
+        sb.AppendLine(String.Format(System.Globalization.CultureInfo.InvariantCulture, "(Temperature: {0})", temperature))
         sb.AppendLine(String.Format(System.Globalization.CultureInfo.InvariantCulture, "(Target Feedrate: {0} mm/min)", targetFeedrate))
         sb.AppendLine("(Mode: G94 Constant Feedrate)")
         sb.AppendLine("(---------------------------)")
@@ -245,7 +245,7 @@ Partial Public Class importProfiles
                     ' Début à G94 (Au point exact)
                     sb.AppendLine(String.Format(System.Globalization.CultureInfo.InvariantCulture, "G0 X{0:F3} Y{1:F3} A{2:F3} Z{3:F3}", xG, yG, xD, yD))
                     ' Temperature is sent as the S word, rounded to an integer.
-                    sb.AppendLine(String.Format(System.Globalization.CultureInfo.InvariantCulture, "M3 S{0:F0}", temp))
+                    sb.AppendLine(String.Format(System.Globalization.CultureInfo.InvariantCulture, "M3 S{0:F0}", temperature))
                     ' Dwells with the heater on before the first cutting move.
                     sb.AppendLine("G4 P2")
                     sb.AppendLine(String.Format(System.Globalization.CultureInfo.InvariantCulture, "G1 F{0:F1}", targetFeedrate))
@@ -278,7 +278,7 @@ Partial Public Class importProfiles
             If rCuts.Count > 0 Then
                 sb.AppendLine("(SECTION:CUTOUTS SEPARES)")
                 ' Cutouts are appended after the main exit sequence and before M30.
-                sb.AppendLine(GenerateCutoutsGCode(rCuts, tCuts, stockHeight, targetFeedrate, temp, safetyFactor))
+                sb.AppendLine(GenerateCutoutsGCode(rCuts, tCuts, stockHeight, targetFeedrate, temperature, safetyFactor))
             End If
         End If
 

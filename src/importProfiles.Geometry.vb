@@ -8,7 +8,7 @@ Partial Public Class importProfiles
 
     ' --- ACTION : LOAD & INITIALIZE ---
     Private Sub ComputeGeometry()
-        Dim sLF, sRF, sRT, sAT, sTA, sRight As Double
+        Dim backSweep, dihedral, sideMargin, bottomMargin, leftKerf, rightKerf As Double
         Dim RootOffsetX, RootOffsetY, TipOffsetX, TipOffsetY, res As Double
         Dim tempRootE, tempRootI, tempTipE, tempTipI As New List(Of Point3D) ' Points synchrones
         ' Check if data is available to process
@@ -22,12 +22,12 @@ Partial Public Class importProfiles
         ' All the work below runs only when ValidateSyncPoints returns True.
         If ValidateSyncPoints() Then
             ' Helper to get safe double values
-            sLF = GetSafeDouble(txtBackSweep.Text)
-            sRF = GetSafeDouble(txtDihedral.Text)
-            sRT = GetSafeDouble(txtStockRLMargin.Text)
-            sAT = GetSafeDouble(txtBottomMargin.Text)
-            sTA = GetSafeDouble(txtLeftkerf.Text)
-            sRight = GetSafeDouble(txtRightkerf.Text)
+            backSweep = GetSafeDouble(txtBackSweep.Text)
+            dihedral = GetSafeDouble(txtDihedral.Text)
+            sideMargin = GetSafeDouble(txtStockRLMargin.Text)
+            bottomMargin = GetSafeDouble(txtBottomMargin.Text)
+            leftKerf = GetSafeDouble(txtLeftkerf.Text)
+            rightKerf = GetSafeDouble(txtRightkerf.Text)
             ' This is the resampling step length. Example: a 30-unit segment gives max(5, 30 /
             ' 0.15) = 200 steps.
             res = 0.15
@@ -44,8 +44,8 @@ Partial Public Class importProfiles
             If tipPoints.Count > 0 Then txtTipChord.Text = NormalizeToBA(tipPoints, TipOffsetX, TipOffsetY).ToString("F2")
 
             ' 2. BLOCK KERF & DECOUPE PROFILS : On élargit l'aile circulairement
-            If sTA > 0 AndAlso rootPoints.Count > 0 Then rootPoints = ApplyMinkowskiOffset(rootPoints, sTA)
-            If sRight > 0 AndAlso tipPoints.Count > 0 Then tipPoints = ApplyMinkowskiOffset(tipPoints, sRight)
+            If leftKerf > 0 AndAlso rootPoints.Count > 0 Then rootPoints = ApplyMinkowskiOffset(rootPoints, leftKerf)
+            If rightKerf > 0 AndAlso tipPoints.Count > 0 Then tipPoints = ApplyMinkowskiOffset(tipPoints, rightKerf)
             ' 3. DECOUPE GLOBAL : On découpe l'aile sur Z pour éviter les retours
             If rootPoints.Count > 0 Then ProcessAndSplit(rootPoints, rootExtrados, rootIntrados)
             If tipPoints.Count > 0 Then ProcessAndSplit(tipPoints, tipExtrados, tipIntrados)
@@ -93,18 +93,18 @@ Partial Public Class importProfiles
             If tipExtrados.Count > 0 Then yTipMin = Math.Min(yTipMin, tipExtrados.Min(Function(p) p.Y))
             If tipIntrados.Count > 0 Then yTipMin = Math.Min(yTipMin, tipIntrados.Min(Function(p) p.Y))
             ' Calcul du déplacement vers le stock
-            Dim liftMove As Double = sAT - Math.Min(If(yRootMin = Double.MaxValue, 0, yRootMin), If(yTipMin = Double.MaxValue, 0, yTipMin))
+            Dim liftMove As Double = bottomMargin - Math.Min(If(yRootMin = Double.MaxValue, 0, yRootMin), If(yTipMin = Double.MaxValue, 0, yTipMin))
             ' PART 2: DEPLACEMENT DES GEOMETRIES, PROFILS ET TRAVERSES VERS LE STOCK
-            OffsetPoints(rootExtrados, sRT, liftMove) : OffsetPoints(rootIntrados, sRT, liftMove)
-            OffsetCutoutsList(rootCutouts, sRT, liftMove)
-            OffsetCutoutsList(rootCutoutsExtrados, sRT, liftMove)
+            OffsetPoints(rootExtrados, sideMargin, liftMove) : OffsetPoints(rootIntrados, sideMargin, liftMove)
+            OffsetCutoutsList(rootCutouts, sideMargin, liftMove)
+            OffsetCutoutsList(rootCutoutsExtrados, sideMargin, liftMove)
             ' Le bout d'aile subit le sweep sur le X ET le dihedral sur le Y
-            OffsetPoints(tipExtrados, sRT + sLF, liftMove + sRF)
-            OffsetPoints(tipIntrados, sRT + sLF, liftMove + sRF)
-            OffsetCutoutsList(tipCutouts, sRT + sLF, liftMove + sRF)
-            OffsetCutoutsList(tipCutoutsExtrados, sRT + sLF, liftMove + sRF)
+            OffsetPoints(tipExtrados, sideMargin + backSweep, liftMove + dihedral)
+            OffsetPoints(tipIntrados, sideMargin + backSweep, liftMove + dihedral)
+            OffsetCutoutsList(tipCutouts, sideMargin + backSweep, liftMove + dihedral)
+            OffsetCutoutsList(tipCutoutsExtrados, sideMargin + backSweep, liftMove + dihedral)
             ' --- BLOCK KERF ON CUTOUTS : On réduit l'ouverture des traverses de la moitié du kerf ---
-            Dim kerfHalf As Double = Math.Min(sTA, sRight) / 2.0
+            Dim kerfHalf As Double = Math.Min(leftKerf, rightKerf) / 2.0
             If kerfHalf > 0 Then
                 For i As Integer = 0 To rootCutouts.Count - 1
                     rootCutouts(i) = ApplyKerfToCutout(rootCutouts(i), kerfHalf)

@@ -112,29 +112,29 @@ Partial Public Class importProfiles
     End Sub
 
     Private Sub Draw3DView()
-        Dim wire_chord As Double = 0
-        Dim wire_span As Double = 0
+        Dim wingLength As Double = 0
+        Dim wireLength As Double = 0
         ' --- 2) Wire ---
         If Me.txtWingLength IsNot Nothing AndAlso Not String.IsNullOrWhiteSpace(Me.txtWingLength.Text) Then
             Double.TryParse(Me.txtWingLength.Text.Replace(",", "."),
                         Globalization.NumberStyles.Any,
                         Globalization.CultureInfo.InvariantCulture,
-                        wire_chord)
+                        wingLength)
         End If
         If Me.txtWireLength IsNot Nothing AndAlso Not String.IsNullOrWhiteSpace(Me.txtWireLength.Text) Then
             Double.TryParse(Me.txtWireLength.Text.Replace(",", "."),
                         Globalization.NumberStyles.Any,
                         Globalization.CultureInfo.InvariantCulture,
-                        wire_span)
+                        wireLength)
         Else
-            wire_span = wire_chord
+            wireLength = wingLength
         End If
         ' Centers the wing inside the wire. Example: wing 600 and wire 800 give halfOffset 100, so
         ' the left path sits at -100 and the right path at 700. An empty wire length makes the
         ' wire equal to the wing, which gives an offset of 0.
-        Dim halfOffset = (wire_span - wire_chord) / 2
-        Dim yrootG = -halfOffset
-        Dim yrootD = wire_chord + halfOffset
+        Dim halfOffset = (wireLength - wingLength) / 2
+        Dim zG = -halfOffset
+        Dim zD = wingLength + halfOffset
 
         Dim gcodeLen = If(Me.gcodePathG IsNot Nothing, Me.gcodePathG.Count, 0)
         ' --- GARDE DE TEST ---
@@ -160,7 +160,7 @@ Partial Public Class importProfiles
             Dim originY As Double = (picVisu3d.Height / 2) + offset3D.Y
             Dim scale As Double = zoom3D * 0.8
             ' Screen Y grows downward, so Y is negated. zOffset lifts a section upward on screen,
-            ' which gives an oblique view where the tip is drawn wire_chord units above the root.
+            ' which gives an oblique view where the tip is drawn wingLength units above the root.
             Dim projectedPoint As Func(Of Point3D, Double, PointF) =
             Function(point3D As Point3D, zOffset As Double) As PointF
                 ' Application de la projection
@@ -180,45 +180,45 @@ Partial Public Class importProfiles
                             ' the same order. Only every fifth pair is drawn to keep the preview
                             ' light.
                             For i As Integer = 0 To Math.Min(nroot, ntip) - 1 Step 5
-                                g.DrawLine(penStockPreview, projectedPoint(rootExtrados(i), 0), projectedPoint(tipExtrados(i), wire_chord))
+                                g.DrawLine(penStockPreview, projectedPoint(rootExtrados(i), 0), projectedPoint(tipExtrados(i), wingLength))
                                 If i < rootIntrados.Count AndAlso i < tipIntrados.Count Then
-                                    g.DrawLine(penStockPreview, projectedPoint(rootIntrados(i), 0), projectedPoint(tipIntrados(i), wire_chord))
+                                    g.DrawLine(penStockPreview, projectedPoint(rootIntrados(i), 0), projectedPoint(tipIntrados(i), wingLength))
                                 End If
                             Next
 
                             If rootExtrados.Count > 1 Then g.DrawLines(penR, rootExtrados.Select(Function(p) projectedPoint(p, 0)).ToArray())
                             If rootIntrados.Count > 1 Then g.DrawLines(penR, rootIntrados.Select(Function(p) projectedPoint(p, 0)).ToArray())
-                            If tipExtrados.Count > 1 Then g.DrawLines(penD, tipExtrados.Select(Function(p) projectedPoint(p, wire_chord)).ToArray())
-                            If tipIntrados.Count > 1 Then g.DrawLines(penD, tipIntrados.Select(Function(p) projectedPoint(p, wire_chord)).ToArray())
+                            If tipExtrados.Count > 1 Then g.DrawLines(penD, tipExtrados.Select(Function(p) projectedPoint(p, wingLength)).ToArray())
+                            If tipIntrados.Count > 1 Then g.DrawLines(penD, tipIntrados.Select(Function(p) projectedPoint(p, wingLength)).ToArray())
                         End If
 
                         ' 3. DESSIN DES TRAJECTOIRES G-CODE
                         If hasGcode Then
-                            Dim pG = gcodePathG.Select(Function(p) projectedPoint(p, yrootG)).ToArray()
-                            Dim pD = gcodePathD.Select(Function(p) projectedPoint(p, yrootD)).ToArray()
+                            Dim pG = gcodePathG.Select(Function(p) projectedPoint(p, zG)).ToArray()
+                            Dim pD = gcodePathD.Select(Function(p) projectedPoint(p, zD)).ToArray()
                             If pG.Length > 1 Then g.DrawLines(penGcodeG, pG)
                             If pD.Length > 1 Then g.DrawLines(penGcodeD, pD)
                         End If
 
                         ' 4. DESSIN DE L'OUTIL DE SIMULATION (Curseur)
                         Dim simIdx As Integer = TrackBar1.Value
-                        Dim fl As Boolean = False
+                        Dim hasWire As Boolean = False
                         Dim ptG As PointF
                         Dim ptD As PointF
                         ' G-code paths take priority over the raw cutting paths. The TrackBar
                         ' value is used directly as a point index, and an index out of range draws
                         ' no wire.
                         If hasGcode AndAlso simIdx >= 0 AndAlso simIdx < gcodePathG.Count AndAlso simIdx < gcodePathD.Count Then
-                            ptG = projectedPoint(gcodePathG(simIdx), yrootG)
-                            ptD = projectedPoint(gcodePathD(simIdx), yrootD)
-                            fl = True
+                            ptG = projectedPoint(gcodePathG(simIdx), zG)
+                            ptD = projectedPoint(gcodePathD(simIdx), zD)
+                            hasWire = True
                         ElseIf hasPaths AndAlso simIdx >= 0 AndAlso simIdx < pathRoot.Count AndAlso simIdx < pathTip.Count Then
                             ptG = projectedPoint(pathRoot(simIdx), 0)
-                            ptD = projectedPoint(pathTip(simIdx), wire_chord)
-                            fl = True
+                            ptD = projectedPoint(pathTip(simIdx), wingLength)
+                            hasWire = True
                         End If
 
-                        If fl Then
+                        If hasWire Then
                             ' Dessin du fil de coupe
                             g.DrawLine(penGcodeG, ptG, ptD)
                             ' Points de contact
