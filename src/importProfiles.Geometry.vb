@@ -195,31 +195,31 @@ Partial Public Class importProfiles
     End Sub
     Private Sub ResampleSynchronized(ByRef source As List(Of Point3D), ByRef partner As List(Of Point3D),
                                      sourceSync As List(Of Point3D), partnerSync As List(Of Point3D), res As Double)
-        Dim src = source, sync = partner
+        Dim src = source, partnerPath = partner
         ' With fewer than two points on either side, both lists are left as they are.
-        If src.Count < 2 OrElse sync.Count < 2 Then Exit Sub
+        If src.Count < 2 OrElse partnerPath.Count < 2 Then Exit Sub
         Dim finalSrc = New List(Of Point3D)
-        Dim finalSync = New List(Of Point3D)
-        Dim lastSrcIdx = 0, lastSyncIdx = 0
+        Dim finalPartner = New List(Of Point3D)
+        Dim lastSrcIdx = 0, lastPartnerIdx = 0
 
         ' On trie d'abord les points de synchro par ordre d'apparition dans le path
         ' pour éviter qu'un point synchro tardif allonge artificiellement un segment amont
-        Dim srcSync = sourceSync.OrderBy(Function(p) FindClosestIndex(src, p, 0)).ToList
+        Dim sourceMarkers = sourceSync.OrderBy(Function(p) FindClosestIndex(src, p, 0)).ToList
         ' The path end is always the last marker, so the final round covers the whole path.
-        If srcSync.Count = 0 OrElse Not srcSync.Last().Equals(src.Last()) Then srcSync.Add(src.Last())
+        If sourceMarkers.Count = 0 OrElse Not sourceMarkers.Last().Equals(src.Last()) Then sourceMarkers.Add(src.Last())
 
-        Dim syncSync = partnerSync.OrderBy(Function(p) FindClosestIndex(sync, p, 0)).ToList
-        If syncSync.Count = 0 OrElse Not syncSync.Last().Equals(sync.Last()) Then syncSync.Add(sync.Last())
+        Dim partnerMarkers = partnerSync.OrderBy(Function(p) FindClosestIndex(partnerPath, p, 0)).ToList
+        If partnerMarkers.Count = 0 OrElse Not partnerMarkers.Last().Equals(partnerPath.Last()) Then partnerMarkers.Add(partnerPath.Last())
         ' When one side has fewer markers, its remaining rounds stay on its end point while the
         ' other side advances.
-        Dim loopCount As Integer = Math.Max(srcSync.Count, syncSync.Count)
+        Dim loopCount As Integer = Math.Max(sourceMarkers.Count, partnerMarkers.Count)
         For i As Integer = 0 To loopCount - 1
             ' 1. On récupère le marqueur sync (sauf pour le dernier tour où on force le point d'arrivée)
             ' 2. Si on est au dernier tour OU si le marqueur est le point d'arrivée réel
-            Dim targetSrcPt = If(i < srcSync.Count, srcSync(i), src.Last())
-            Dim targetSyncPt = If(i < syncSync.Count, syncSync(i), sync.Last())
+            Dim targetSrcPt = If(i < sourceMarkers.Count, sourceMarkers(i), src.Last())
+            Dim targetPartnerPt = If(i < partnerMarkers.Count, partnerMarkers(i), partnerPath.Last())
             Dim sIdx = FindClosestIndex(src, targetSrcPt, lastSrcIdx)
-            Dim pIdx = FindClosestIndex(sync, targetSyncPt, lastSyncIdx)
+            Dim pIdx = FindClosestIndex(partnerPath, targetPartnerPt, lastPartnerIdx)
             ' CORRECTION DU VERROUILLAGE : 
             ' Si on n'est pas au dernier tour, on s'assure que le marqueur ne s'est pas collé 
             ' à la toute fin de notre segment en cours par erreur de tri
@@ -228,14 +228,14 @@ Partial Public Class importProfiles
                 ' segment still has at least one step; the clamp only applies while the previous
                 ' segment ended before the second-to-last point.
                 If sIdx >= src.Count - 1 And lastSrcIdx < src.Count - 2 Then sIdx = src.Count - 2
-                If pIdx >= sync.Count - 1 And lastSyncIdx < sync.Count - 2 Then pIdx = sync.Count - 2
+                If pIdx >= partnerPath.Count - 1 And lastPartnerIdx < partnerPath.Count - 2 Then pIdx = partnerPath.Count - 2
             End If
             ' The last round is forced to the true end of both paths.
             If i = loopCount - 1 Then
-                sIdx = src.Count - 1 : pIdx = sync.Count - 1
+                sIdx = src.Count - 1 : pIdx = partnerPath.Count - 1
             End If
             Dim sSub = src.GetRange(lastSrcIdx, sIdx - lastSrcIdx + 1)
-            Dim pSub = sync.GetRange(lastSyncIdx, pIdx - lastSyncIdx + 1)
+            Dim pSub = partnerPath.GetRange(lastPartnerIdx, pIdx - lastPartnerIdx + 1)
             ' Métrique commune pour le resampling synchrone
             Dim len1 As Double = GetPathLength(sSub)
             Dim len2 As Double = GetPathLength(pSub)
@@ -252,18 +252,18 @@ Partial Public Class importProfiles
             End If
             If len2 < 0.001 Then
                 pRes = New List(Of Point3D)
-                For k As Integer = 0 To numSteps - 1 : pRes.Add(sync(pIdx)) : Next
+                For k As Integer = 0 To numSteps - 1 : pRes.Add(partnerPath(pIdx)) : Next
             Else
                 pRes = ResamplePath(pSub, numSteps)
             End If
             ' From the second segment on, the first resampled point equals the previous segment's
             ' end, so it is dropped on both sides to keep them paired.
             If finalSrc.Count > 0 Then rRes.RemoveAt(0) : pRes.RemoveAt(0)
-            finalSrc.AddRange(rRes) : finalSync.AddRange(pRes)
-            lastSrcIdx = sIdx : lastSyncIdx = pIdx
+            finalSrc.AddRange(rRes) : finalPartner.AddRange(pRes)
+            lastSrcIdx = sIdx : lastPartnerIdx = pIdx
         Next
         ' On affecte les listes synchronisées aux listes EXTERNES via le mot clé ByRef
-        source = finalSrc : partner = finalSync
+        source = finalSrc : partner = finalPartner
     End Sub
     Private Function SortSyncPointsByPath(profile As List(Of Point3D), syncPts As List(Of Point3D)) As List(Of Point3D)
         ' This uses the same path-index ordering as ResampleSynchronized.

@@ -471,53 +471,53 @@ Partial Public Class importProfiles
 
         ' On déclare d'abord les variables avec Dim, puis on les affecte dans le If
         
-        Dim cutoutIntrados As List(Of List(Of Point3D))
-        Dim cutoutExtrados As List(Of List(Of Point3D))
-        Dim cutoutExtradosOrig As List(Of List(Of Point3D))
-        Dim cutoutIntradosOrig As List(Of List(Of Point3D))
+        Dim rootCutoutsFirstPass As List(Of List(Of Point3D))
+        Dim tipCutoutsFirstPass As List(Of List(Of Point3D))
+        Dim rootCutoutsReturn As List(Of List(Of Point3D))
+        Dim tipCutoutsReturn As List(Of List(Of Point3D))
         
         ' The flip swaps which cutout sets go with the first pass and which go with the return
         ' pass.
         If isFlippedY Then
             ' Flip Y : découpes intrados au premier passage, découpes extrados au retour
-            cutoutIntrados = rootCutouts
-            cutoutExtrados = tipCutouts
-            cutoutExtradosOrig = rootCutoutsExtrados
-            cutoutIntradosOrig = tipCutoutsExtrados
+            rootCutoutsFirstPass = rootCutouts
+            tipCutoutsFirstPass = tipCutouts
+            rootCutoutsReturn = rootCutoutsExtrados
+            tipCutoutsReturn = tipCutoutsExtrados
         Else
             ' Sans flip Y : découpes extrados au premier passage, découpes intrados au retour
-            cutoutIntrados = rootCutoutsExtrados
-            cutoutExtrados = tipCutoutsExtrados
-            cutoutExtradosOrig = rootCutouts
-            cutoutIntradosOrig = tipCutouts
+            rootCutoutsFirstPass = rootCutoutsExtrados
+            tipCutoutsFirstPass = tipCutoutsExtrados
+            rootCutoutsReturn = rootCutouts
+            tipCutoutsReturn = tipCutouts
         End If
         
         ' On each pass, every cutout is entered from one Y extreme: Y max when the flag is True, Y
         ' min otherwise.
-        Dim cutoutsToAttachOnIntrados As Boolean = Not isFlippedY
-        Dim cutoutsToAttachOnExtrados As Boolean = isFlippedY
+        Dim firstPassEntryAtMaxY As Boolean = Not isFlippedY
+        Dim returnEntryAtMaxY As Boolean = isFlippedY
         
         ' Trier les cutouts du premier passage (sans déplacer de cutout vers l'autre face!)
-        Dim sortedIntradosCutouts = SortCutoutsForPath(cutoutIntrados, True)
-        Dim sortedExtradosCutouts = SortCutoutsForPath(cutoutExtrados, True)
+        Dim sortedRootCutouts = SortCutoutsForPath(rootCutoutsFirstPass, True)
+        Dim sortedTipCutouts = SortCutoutsForPath(tipCutoutsFirstPass, True)
         
-        Dim reorderedIntradosCutouts_Int As New List(Of List(Of Point3D))
-        Dim reorderedExtradosCutouts_Int As New List(Of List(Of Point3D))
+        Dim reorderedRootCutouts As New List(Of List(Of Point3D))
+        Dim reorderedTipCutouts As New List(Of List(Of Point3D))
         
-        For i As Integer = 0 To Math.Min(sortedIntradosCutouts.Count, sortedExtradosCutouts.Count) - 1
-            reorderedIntradosCutouts_Int.Add(ReorderCutoutForVerticalEntry(sortedIntradosCutouts(i), cutoutsToAttachOnIntrados))
-            reorderedExtradosCutouts_Int.Add(ReorderCutoutForVerticalEntry(sortedExtradosCutouts(i), cutoutsToAttachOnIntrados))
+        For i As Integer = 0 To Math.Min(sortedRootCutouts.Count, sortedTipCutouts.Count) - 1
+            reorderedRootCutouts.Add(ReorderCutoutForVerticalEntry(sortedRootCutouts(i), firstPassEntryAtMaxY))
+            reorderedTipCutouts.Add(ReorderCutoutForVerticalEntry(sortedTipCutouts(i), firstPassEntryAtMaxY))
         Next
         
         ' ==== GÉNÉRER LE CHEMIN DE LA PREMIÈRE PARTIE ====
-        Dim intradosRoot_Int As New List(Of Point3D)
-        Dim intradosTip_Int As New List(Of Point3D)
+        Dim firstPassRoot As New List(Of Point3D)
+        Dim firstPassTip As New List(Of Point3D)
 
         ' The first pass walks the upper (extrados) copies of both profiles.
-        GenerateSegmentedPath(rootExtradosCopy, tipExtradosCopy, reorderedIntradosCutouts_Int, reorderedExtradosCutouts_Int, intradosRoot_Int, intradosTip_Int)
+        GenerateSegmentedPath(rootExtradosCopy, tipExtradosCopy, reorderedRootCutouts, reorderedTipCutouts, firstPassRoot, firstPassTip)
 
-        fullRoot.AddRange(intradosRoot_Int)
-        fullTip.AddRange(intradosTip_Int)
+        fullRoot.AddRange(firstPassRoot)
+        fullTip.AddRange(firstPassTip)
 
         ' ========== CHANGER DE SENS ==========
         ' Inverser l'intrados pour revenir vers la racine
@@ -525,28 +525,28 @@ Partial Public Class importProfiles
         tipIntradosCopy.Reverse()
 
         ' ==== GÉNÉRER LES CUTOUTS DU RETOUR ====
-        Dim sortedIntradosCutoutsBack = SortCutoutsForPath(cutoutExtradosOrig, False)
-        Dim sortedExtradosCutoutsBack = SortCutoutsForPath(cutoutIntradosOrig, False)
+        Dim sortedRootCutoutsBack = SortCutoutsForPath(rootCutoutsReturn, False)
+        Dim sortedTipCutoutsBack = SortCutoutsForPath(tipCutoutsReturn, False)
 
-        Dim reorderedIntradosCutouts_Ext As New List(Of List(Of Point3D))
-        Dim reorderedExtradosCutouts_Ext As New List(Of List(Of Point3D))
+        Dim reorderedRootCutoutsBack As New List(Of List(Of Point3D))
+        Dim reorderedTipCutoutsBack As New List(Of List(Of Point3D))
 
-        For i As Integer = 0 To Math.Min(sortedIntradosCutoutsBack.Count, sortedExtradosCutoutsBack.Count) - 1
-            reorderedIntradosCutouts_Ext.Add(ReorderCutoutForVerticalEntry(sortedIntradosCutoutsBack(i), cutoutsToAttachOnExtrados))
-            reorderedExtradosCutouts_Ext.Add(ReorderCutoutForVerticalEntry(sortedExtradosCutoutsBack(i), cutoutsToAttachOnExtrados))
+        For i As Integer = 0 To Math.Min(sortedRootCutoutsBack.Count, sortedTipCutoutsBack.Count) - 1
+            reorderedRootCutoutsBack.Add(ReorderCutoutForVerticalEntry(sortedRootCutoutsBack(i), returnEntryAtMaxY))
+            reorderedTipCutoutsBack.Add(ReorderCutoutForVerticalEntry(sortedTipCutoutsBack(i), returnEntryAtMaxY))
         Next
 
-        Dim intradosRoot_Ext As New List(Of Point3D)
-        Dim intradosTip_Ext As New List(Of Point3D)
+        Dim returnPassRoot As New List(Of Point3D)
+        Dim returnPassTip As New List(Of Point3D)
 
-        GenerateSegmentedPath(rootIntradosCopy, tipIntradosCopy, reorderedIntradosCutouts_Ext, reorderedExtradosCutouts_Ext, intradosRoot_Ext, intradosTip_Ext)
+        GenerateSegmentedPath(rootIntradosCopy, tipIntradosCopy, reorderedRootCutoutsBack, reorderedTipCutoutsBack, returnPassRoot, returnPassTip)
 
         ' Ajouter ces segments inversés (en sautant le premier point qui a déjà été ajouté)
-        If intradosRoot_Ext.Count > 0 Then
+        If returnPassRoot.Count > 0 Then
             ' This assumes the reversed lower profile starts on the same point where the upper
             ' profile ended.
-            fullRoot.AddRange(intradosRoot_Ext.Skip(1))  ' Skip(1) pour éviter la répétition du point d'entrée
-            fullTip.AddRange(intradosTip_Ext.Skip(1))
+            fullRoot.AddRange(returnPassRoot.Skip(1))  ' Skip(1) pour éviter la répétition du point d'entrée
+            fullTip.AddRange(returnPassTip.Skip(1))
         End If
 
     End Sub
