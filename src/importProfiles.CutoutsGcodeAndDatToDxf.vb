@@ -131,7 +131,7 @@ Partial Public Class importProfiles
                 ' Starting at 1 avoids re-emitting the segment start, which the previous segment
                 ' or the entry G1 has already emitted.
                 For s As Integer = 1 To nbStepsSegment
-                    Dim ratio As Double = CDbl(s) / CDbl(nbStepsSegment)
+                    Dim ratio As Double = s / nbStepsSegment
                     Dim rX = rP1.X + (rP2.X - rP1.X) * ratio
                     Dim rY = rP1.Y + (rP2.Y - rP1.Y) * ratio
                     Dim tX = tP1.X + (tP2.X - tP1.X) * ratio
@@ -222,7 +222,7 @@ Partial Public Class importProfiles
                 If points.First().X <> points.Last().X OrElse points.First().Y <> points.Last().Y Then
                     points.Add(points.First())
                 End If
-                Dim doc As New DxfDocument(CType(13, Header.DxfVersion))
+                Dim doc As New DxfDocument(Header.DxfVersion.AutoCad2013)
                 Dim spline As New Spline(points)
 
                 doc.Entities.Add(spline)
@@ -260,7 +260,7 @@ Partial Public Class importProfiles
             Next
 
             If points.Count > 1 Then
-                Dim doc As New DxfDocument(CType(13, Header.DxfVersion))
+                Dim doc As New DxfDocument(Header.DxfVersion.AutoCad2013)
                 Dim poly As New Polyline2D(points)
 
                 ' Ferme la polyligne si le dernier point diffère du premier

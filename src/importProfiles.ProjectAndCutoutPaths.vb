@@ -306,7 +306,7 @@ Partial Public Class importProfiles
             ' Subdivision de la peau avec interpolation proportionnelle
             Dim steps = CInt(Math.Max(1, Math.Ceiling(Math.Max(lenR, lenT) / segmentResolution)))
             For s As Integer = 0 To steps - 1
-                Dim t = s / CDbl(steps)
+                Dim t = s / steps
                 ' Interpole la position sur chaque profil proportionnellement à la longueur
                 outR.Add(GetPointOnPathAt(skinR, currIdxRoot, targetIndexRoot, t, lenR))
                 outT.Add(GetPointOnPathAt(skinT, currIdxTip, targetIndexTip, t, lenT))
@@ -334,7 +334,7 @@ Partial Public Class importProfiles
                 Dim segLenT = GetDist(tpath(i), tpath(nextI))
                 Dim segSteps = CInt(Math.Max(1, Math.Ceiling(Math.Max(segLenR, segLenT) / segmentResolution)))
                 For s As Integer = 0 To segSteps - 1
-                    Dim t = s / CDbl(segSteps)
+                    Dim t = s / segSteps
                     outR.Add(Lerp(rpath(i), rpath(nextI), t))
                     outT.Add(Lerp(tpath(i), tpath(nextI), t))
                 Next
@@ -356,7 +356,7 @@ Partial Public Class importProfiles
         Dim lenRemT = GetPathLength(skinT, currIdxTip, remTip)
         Dim stepsRem = CInt(Math.Max(1, Math.Ceiling(Math.Max(lenRemR, lenRemT) / segmentResolution)))
         For s As Integer = 0 To stepsRem - 1
-            Dim t = s / CDbl(stepsRem)
+            Dim t = s / stepsRem
             ' Interpole proportionnellement sur chaque profil
             outR.Add(GetPointOnPathAt(skinR, currIdxRoot, remRoot, t, lenRemR))
             outT.Add(GetPointOnPathAt(skinT, currIdxTip, remTip, t, lenRemT))
