@@ -9,10 +9,6 @@ Imports netDxf
 Partial Public Class importProfiles
     Inherits System.Windows.Forms.Form
 
-    ' Données courantes du segment en cours
-
-    ' Données du profil DXF
-
 #Region "dxf process profiles"
 
     Private Sub ProcessAndSplit(allPts As List(Of Point3D), ByRef extrados As List(Of Point3D), ByRef intrados As List(Of Point3D))

@@ -50,7 +50,7 @@ Partial Public Class importProfiles
             If rootPoints.Count > 0 Then ProcessAndSplit(rootPoints, rootExtrados, rootIntrados)
             If tipPoints.Count > 0 Then ProcessAndSplit(tipPoints, tipExtrados, tipIntrados)
 
-            ' 4. Synchronisation des pts. END_TAB_MARKER
+            ' 4. Synchronisation des pts.
             If rootPoints.Count > 0 AndAlso tipPoints.Count > 0 AndAlso rootDxfData IsNot Nothing AndAlso tipDxfData IsNot Nothing Then
                 ' --- RE-GENERATION DES SEGMENTS SYNCHRONISES ---
                 ' Important : on appelle cela ici car rootPoints est maintenant le stock défini

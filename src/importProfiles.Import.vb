@@ -7,8 +7,6 @@ Imports netDxf.Entities
 Partial Public Class importProfiles
     Inherits System.Windows.Forms.Form
 
-    ' Les listes que nous utiliserons dans tout le projet
-
 
     Private Sub btnImportRoot_Click(sender As Object, e As EventArgs) Handles btnImportRoot.Click
         ImportDxfProcess("Root")

@@ -8,10 +8,6 @@ Imports System.Drawing.Drawing2D
 Partial Public Class importProfiles
     Inherits System.Windows.Forms.Form
 
-    ' ========================================================================
-    ' DÉCLARATIONS ET VARIABLES GLOBALES
-    ' ========================================================================
-
 
     Private Sub ClearAllData()
         ' The lists are emptied in place rather than replaced, so every holder of a reference also
@@ -240,7 +236,7 @@ Partial Public Class importProfiles
         Return If(p1.X < p2.X, p1, p2)
     End Function
 
-#Region "FTool"
+#Region "Flips and offsets"
 
     Private Sub OffsetCutoutsList(ByVal list As List(Of List(Of Point3D)), ByVal dx As Double, ByVal dy As Double)
         If list IsNot Nothing Then

@@ -3,9 +3,6 @@ Imports System.Drawing.Drawing2D
 Partial Public Class importProfiles
     Inherits System.Windows.Forms.Form
 
-    ' --- Variables pour la Vue 3D ---
-    ' AJOUTER CES DEUX LISTES POUR STOCKER LES PROFILS BRUTS IMPORTÉS
-
     ''' <summary>
     ''' Finds the two points farthest apart (the chord ends) by checking every pair, which costs
     ''' O(n²) for n points. The leftmost of the two becomes the leading edge and is moved to (0,0).
